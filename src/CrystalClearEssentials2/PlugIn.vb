@@ -91,6 +91,7 @@ Public Class Plugin
 
 
     Private Sub ACTAPP_AfterLogoff(ByVal Sender As System.Object, ByVal e As System.EventArgs)
+        RemoveCCMenus()
     End Sub
 
     Private Sub ACTAPP_ActClosing(ByVal Sender As System.Object, ByVal e As System.EventArgs)
@@ -106,6 +107,8 @@ Public Class Plugin
             ' The parent URN is "Silent", the text before the last dot, so that menu must already
             ' exist in mnuMain.
             AddMenuItem("Silent.AboutCrystalClearReportsEssentialsMenu", "About Crystal Clear Essentials Plugin...", AddressOf LaunchReportsPickerForm)
+            ReadCCMenus()
+            AddCCMenus()
             ACTFM = ACTAPP.ActFramework
         Catch ex As Exception
             MessageBox.Show(ex.ToString)
@@ -160,7 +163,7 @@ Public Class Plugin
     ''' <returns>True if the menu item exists, false otherwise.</returns>
     Function MenuItemExists(ByVal urn As String) As Boolean
 
-        Return (ACTAPP.Explorer.CommandBarCollection("mnuTools").ControlCollection(urn) IsNot Nothing)
+        Return (ACTAPP.Explorer.CommandBarCollection("mnuMain").ControlCollection(urn) IsNot Nothing)
 
     End Function
 
@@ -355,7 +358,7 @@ Public Class Plugin
             ' Prefixes are tested on the trimmed line, but text is cut at fixed offsets of the raw
             ' line, so leading blanks shift the caption.
             myCCMenuItem.Kind = "Sub"
-            intSeparator = item.IndexOf("")
+            intSeparator = item.IndexOf("|")
             myCCMenuItem.Caption = item.Substring(3, intSeparator - 3)
             Dim strLinkFile As String = Trim(item.Substring(intSeparator + 1, item.Length - (intSeparator + 1)))
             ' Collection.Add throws ArgumentException when the caption is already a key, so report
@@ -446,11 +449,11 @@ Public Class Plugin
     ' -----------------------------------------------------------------
     Private Sub LaunchReportsPickerForm()
         Dim objReportPicker As Object = New frmReportPicker
-        objReportPicker.MYACTAPP = ACTAPP
-        ' ShowDialog blocks until the picker closes, and only then is FileIWant read. The picker
+        objReportPicker.ActiveApplication = ACTAPP
+        ' ShowDialog blocks until the picker closes, and only then is ReportToRun read. The picker
         ' is declared As Object, so these members bind at run time.
         objReportPicker.ShowDialog()
-        selectedReportFile = objReportPicker.FileIWant
+        selectedReportFile = objReportPicker.ReportToRun
         ' Only Nothing skips the launch.
         If selectedReportFile IsNot Nothing Then
             StartThread("")
@@ -460,11 +463,13 @@ Public Class Plugin
 
     Public Sub RunRpt()
         Try
-            ' Every MyText value takes Case Else, so the report is always the file picked in the
-            ' picker.
+            ' The picker starts the thread with an empty text and runs the file picked there; a
+            ' report menu entry passes its caption, which colMenuItems maps to its report file.
             Select Case MyText
-                Case Else
+                Case ""
                     strReportName = selectedReportFile
+                Case Else
+                    strReportName = colMenuItems(MyText)
             End Select
 
 

@@ -331,7 +331,7 @@ Public Class frmReportPicker
     End Sub
 
     Private Sub OpenMainButton_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles OpenMainButton.Click
-        Dim mainForm As New frmMain
+        Dim mainForm As New Form1
         ' This shows the form modally and blocks until it is closed.
         mainForm.ShowDialog()
     End Sub

@@ -51,6 +51,25 @@ Namespace Ralnorix.MachineLicense40
         Public Overrides Function ToString() As String
             Return pParseTime.ToString()
         End Function
+
+        ''' <summary>
+        ''' Reads the server's answer with DateRegex: its first group is the date (yy-MM-dd), its
+        ''' second the time (HH:mm:ss), and its third, where there is one, the hop count. An answer
+        ''' that does not match gives MinValue and a hop count that GetFirstServer skips.
+        ''' </summary>
+        Private Function GetParseTime() As Date
+            Dim m As Match = DateRegex.Match(pEntry)
+            pHopCount = Integer.MaxValue
+            If Not m.Success OrElse m.Groups.Count < 3 Then Return Date.MinValue
+
+            Dim parsed As Date
+            If Not Date.TryParseExact(m.Groups(1).Value & " " & m.Groups(2).Value, "yy-MM-dd HH:mm:ss", Globalization.CultureInfo.InvariantCulture,
+                                      Globalization.DateTimeStyles.AssumeUniversal Or Globalization.DateTimeStyles.AdjustToUniversal, parsed) Then
+                Return Date.MinValue
+            End If
+            pHopCount = If(m.Groups.Count > 3 AndAlso m.Groups(3).Success, CInt(m.Groups(3).Value), 0)
+            Return parsed.ToLocalTime
+        End Function
     End Class
 
     Friend Class NetworkTimeClient

@@ -1504,7 +1504,7 @@ Namespace Ralnorix.MachineLicense40
             Return VerifyLicense(False, certificateDocument)
         End Function
 
-        Public Shared Function DecryptAndDecodeEDLSC(edlsc As XDocument, rsakey As Security.Cryptography.RSACryptoServiceProvider, ByRef cert As XmlDocument, ByRef params As IDictionary) As Boolean
+        Public Shared Function DecryptAndDecodeEDLSC(edlsc As XDocument, rsakey As System.Security.Cryptography.RSACryptoServiceProvider, ByRef cert As XmlDocument, ByRef params As IDictionary) As Boolean
             Dim keyBytes As Byte() = Nothing
             Try
                 RsaLicenseCrypto.ReadLicense(rsakey, edlsc, keyBytes, cert, params, Nothing)
@@ -2195,7 +2195,7 @@ Namespace Ralnorix.MachineLicense40
         Friend Shared Function DecryptServerData(ByVal encryptKey As String, ByVal iv As Byte(), ByVal data As String) As String
             Dim bd(15) As Byte
 
-            Dim unc As New Text.UnicodeEncoding
+            Dim unc As New System.Text.UnicodeEncoding
             Dim bb() As Byte
 
             Dim ac As Byte()
@@ -2240,7 +2240,7 @@ Namespace Ralnorix.MachineLicense40
         Friend Shared Function EncryptServerDataBytes(ByVal encryptKey As String, ByVal iv As Byte(), ByVal data As String) As Byte()
 
             Dim bd(15) As Byte
-            Dim unc As New Text.UnicodeEncoding
+            Dim unc As New System.Text.UnicodeEncoding
             Dim bb() As Byte
 
             Dim ac As Byte()

@@ -48,6 +48,61 @@ Public Enum ValidationStatus
     DemoNoInternetDate
     SubscriptionExpired
     InstallKeyDisabled
+    ValidationSuccessful = Success
+    DemoLicenseValid = TempSuccess
+End Enum
+
+Public Enum InstallErrorResults
+    NoError
+    AsyncRequestStarted
+    CertSaveError
+    CodeReuseBlocked
+    CodeReuseWarning
+    DeferServerError
+    DemoExpired
+    DemoInstallOnPrevRegisteredSystem
+    DemoInstallOnRegisteredSystem
+    InstallKeyDisabled
+    InvalidCertificate
+    InvalidCode
+    NoLicenseServers
+    NoOperationCalled
+    NoSuchApplication
+    ServerError
+    SubscriptionExpired
+    UpdateDBConflict
+    ''' <summary>
+    ''' Same value as SigningResults.PluginBlock; GetResultDescription reads values from here up as
+    ''' plug-in results.
+    ''' </summary>
+    PluginBlock = 10000
+End Enum
+
+Public Enum SaveLicenseModes
+    SaveToDisk
+    SaveToMachineIsolatedStorage
+    SaveToUserIsolatedStorage
+    SaveToMachineThenUserIsolatedStorage
+    CustomSave
+End Enum
+
+Public Enum InstallationModes
+    SyncActivationRequired
+    SyncAllowDeferred
+    AsyncAllowDeferred
+End Enum
+
+''' <summary>
+''' ClientLicense.DefaultMatchAlgorithm accepts these values, 0 to 2.
+''' </summary>
+Public Enum BuiltInMatchAlgorithms
+    originalloose
+    newdefault
+    tight
+End Enum
+
+Public Enum DataEntryTypes
+    NoEntry
 End Enum
 
 Public Enum TimeServerOptions

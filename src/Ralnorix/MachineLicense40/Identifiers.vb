@@ -28,7 +28,7 @@ Namespace Ralnorix.MachineLicense40
         ''' <value></value>
         ''' <returns></returns>
         ''' <remarks></remarks>
-        Public MustOverride ReadOnly Property Values As String()
+        Public MustOverride ReadOnly Property Values As String() Implements ISystemIdentifier.Values
 
         ''' <summary> Adds a value and its hash to the collection.</summary>
         ''' <param name="val">The real value</param>

@@ -263,6 +263,37 @@ Namespace Ralnorix.MachineLicense40
 
             Return o
         End Function
+
+        ''' <summary>
+        ''' Converts the 15 bytes made by EncodeId back into the guid; the check bytes that
+        ''' CreateUnique sets decide whether the licence is valid
+        ''' </summary>
+        Private Sub DecodeId(ByVal o() As Byte)
+            _valid = False
+            If o Is Nothing OrElse o.Length <> 15 Then Return
+
+            ' The high nibble holds the position of the first dropped zero byte, the low nibble the
+            ' second one, which always comes later.
+            Dim offset As Integer = o(0) >> 4
+            Dim offset2 As Integer = o(0) And 15
+            If offset >= offset2 Then Return
+
+            Dim b(0 To 15) As Byte
+            Dim Ct As Integer = 1
+            For i As Integer = 0 To 15
+                If i <> offset AndAlso i <> offset2 Then
+                    b(i) = o(Ct)
+                    Ct += 1
+                End If
+            Next
+
+            For i As Integer = 0 To 3
+                If b(i) <> (b(i + 4) Xor b(i + 8) Xor b(i + 12)) Then Return
+            Next
+
+            _production = New Guid(b)
+            _valid = True
+        End Sub
 #End Region
 
     End Class

@@ -42,6 +42,10 @@ Public NotInheritable Class MachineLicenseException
         PluginCertRequired = 16
         PluginNoServer = 17
         WMIError800705AF = 18 'Security zone problem during WMI access
+        UnsafeString = 19
+        FileResourceError = 20
+        FileNotFound = 21
+        InvalidLicense = 22
     End Enum
 
     Private m_ExceptionType As MachineLicenseExceptionTypes
@@ -97,13 +101,13 @@ Public NotInheritable Class MachineLicenseException
         M.m_ExceptionType = ExceptionType
         Return M
     End Function
-    Friend Shared Function CreateException(ByVal ExceptionType As MachineLicenseExceptionTypes, ByVal Parameters() As String) As MachineLicenseException
-        Dim M As MachineLicenseException = CreateException(ExceptionType, Nothing, Parameters)
+    Friend Shared Function CreateException(ByVal ExceptionType As MachineLicenseExceptionTypes, ByVal Parameter As String) As MachineLicenseException
+        Dim M As MachineLicenseException = CreateException(ExceptionType, Nothing, Parameter)
         M.m_ExceptionType = ExceptionType
         Return M
     End Function
 
-    Friend Shared Function CreateException(ByVal ExceptionType As MachineLicenseExceptionTypes, ByVal InnerException As Exception, ByVal Parameters() As String) As MachineLicenseException
+    Friend Shared Function CreateException(ByVal ExceptionType As MachineLicenseExceptionTypes, ByVal InnerException As Exception, ByVal ParamArray Parameters() As String) As MachineLicenseException
         Dim Key As String
         Key = System.Enum.GetName(GetType(MachineLicenseExceptionTypes), ExceptionType)
         Dim LocalizedMessage As String = GetLocalizedString(Key)
