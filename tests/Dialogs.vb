@@ -10,6 +10,7 @@ Public NotInheritable Class Dialogs
     Public Shared Sub Handle(ByVal action As Action, ByVal handler As Action(Of Form))
         Dim known As New HashSet(Of Form)(Application.OpenForms.Cast(Of Form)())
         Dim running As Boolean = True
+        Dim failure As Exception = Nothing
         Dim watcher As New Thread(
             Sub()
                 Dim deadline As Date = Now.AddSeconds(60)
@@ -24,7 +25,14 @@ Public NotInheritable Class Dialogs
                     For Each f As Form In forms
                         If known.Contains(f) OrElse Not f.Visible Then Continue For
                         known.Add(f)
-                        f.BeginInvoke(handler, f)
+                        f.BeginInvoke(New Action(Sub()
+                                                     Try
+                                                         handler(f)
+                                                     Catch ex As Exception
+                                                         failure = ex
+                                                         f.Close()
+                                                     End Try
+                                                 End Sub))
                     Next
                 End While
             End Sub) With {.IsBackground = True}
@@ -35,6 +43,7 @@ Public NotInheritable Class Dialogs
             Volatile.Write(running, False)
             watcher.Join()
         End Try
+        If failure IsNot Nothing Then Throw New AssertionException("handler failed: " & failure.ToString)
     End Sub
 
     ''' <summary>The texts of the message boxes that the action shows, each closed at once.</summary>

@@ -22,7 +22,7 @@ Public Class Subscription
         Controls.Add(CloseButton)
         CancelButton = CloseButton
         AddHandler SerialButton.Click, AddressOf SerialButton_Click
-        Using reader As New ResourceReader(GetType(Subscription).Assembly.GetManifestResourceStream("CrystalClearEssentials2.LicenseSettings.resources"))
+        Using reader As New Extensions.DeserializingResourceReader(GetType(Subscription).Assembly.GetManifestResourceStream("CrystalClearEssentials2.LicenseSettings.resources"))
             aoe = New ClientLicense(reader)
         End Using
         InfoLabel.Text = CertificateInfo.GetCertificateInfo(False, aoe.VerifyLicense(False), aoe)
