@@ -110,7 +110,11 @@ Namespace Act.UI.Core
 
         ''' <summary>Finds a control anywhere in the bar by URN; Nothing where there is none.</summary>
         Public Function ControlCollection(ByVal urn As String) As CommandBarControl
-            For Each c As CommandBarControl In top
+            Return FindIn(top, urn)
+        End Function
+
+        Friend Shared Function FindIn(ByVal controls As List(Of CommandBarControl), ByVal urn As String) As CommandBarControl
+            For Each c As CommandBarControl In controls
                 Dim found As CommandBarControl = c.Find(urn)
                 If found IsNot Nothing Then Return found
             Next
@@ -144,11 +148,7 @@ Namespace Act.UI.Core
 
         Friend Function Find(ByVal urn As String) As CommandBarControl
             If Me.Urn = urn Then Return Me
-            For Each c As CommandBarControl In SubItems
-                Dim found As CommandBarControl = c.Find(urn)
-                If found IsNot Nothing Then Return found
-            Next
-            Return Nothing
+            Return CommandBar.FindIn(SubItems, urn)
         End Function
 
         Public Sub AddSubItem(ByVal item As CommandBarControl)
