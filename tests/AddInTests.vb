@@ -33,11 +33,12 @@ Public Class AddInTests
         End Using
         ' Under Mono a stream opens the picker's "C:\Example Dealer Data\..." as "C:/Example Dealer
         ' Data/..." in the working folder, while File.Exists looks for a file of that whole name:
-        ' "C:" links to the root, and that name links to the file in "/Example Dealer Data".
+        ' "C:" links to the root, and that name links to the file in "/Example Dealer Data", which
+        ' starts empty.
         Directory.CreateDirectory("/Example Dealer Data")
+        File.WriteAllText("/Example Dealer Data/SelectedReportFields.txt", "")
         If Not Directory.Exists("C:") Then Process.Start("ln", "-s / C:").WaitForExit()
         Process.Start("ln", "-sf ""/Example Dealer Data/SelectedReportFields.txt"" ""C:\Example Dealer Data\SelectedReportFields.txt""").WaitForExit()
-        File.Delete("/Example Dealer Data/SelectedReportFields.txt")
 
         app = New ActApplication
         addIn = CType(Activator.CreateInstance(GetType(CrystalClearEssentials2.Plugin).Assembly.GetType("CrystalClearEssentials2.Plugin")), IPlugin)
@@ -180,6 +181,26 @@ Public Class AddInTests
                        p.Close()
                    End Sub)
         Assert.That(restored, [Is].EqualTo({"Sales.rpt", "Stock.rpt"}))
+    End Sub
+
+    <Test>
+    Public Sub Job3_PickerListsTheFolderNamedInExportFiles()
+        Dim other = Path.Combine(root, "other")
+        Directory.CreateDirectory(other)
+        File.WriteAllText(Path.Combine(other, "Other.rpt"), "other")
+        Dim setting = Path.Combine(Application.StartupPath, "CustomReports", "Export Files")
+        Directory.CreateDirectory(Path.GetDirectoryName(setting))
+        File.WriteAllText(setting, other & Environment.NewLine)
+        Dim listed As String() = Nothing
+        Try
+            WithPicker(Sub(p)
+                           listed = Items(CType(p.Controls("AvailableList"), ListView))
+                           p.Close()
+                       End Sub)
+        Finally
+            File.Delete(setting)
+        End Try
+        Assert.That(listed, [Is].EqualTo({"Other.rpt"}))
     End Sub
 
     <Test>

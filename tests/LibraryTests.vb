@@ -96,10 +96,19 @@ Public Class LibraryTests
         Using form As New Form, control As New CodeEntryControl
             form.Controls.Add(control)
             form.Show()
-            ' The control drops a code set within 500 ms of its creation.
-            Threading.Thread.Sleep(600)
+            ' A code set right after creation, and a second one right after it, are both taken.
+            control.InstallCode = "ZZZZZ-FGHJK-LMNPQ-RSTUV-WXYZ2-3"
+            Assert.That(control.InstallCode, [Is].EqualTo("ZZZZZ-FGHJK-LMNPQ-RSTUV-WXYZ2-3"))
             control.InstallCode = "ABCDE-FGHJK-LMNPQ-RSTUV-WXYZ2-3"
             Assert.That(control.InstallCode, [Is].EqualTo("ABCDE-FGHJK-LMNPQ-RSTUV-WXYZ2-3"))
+            ' Box text changed outside the keystroke path: the event sees the completed code.
+            control.ClearText()
+            Dim seen As String = Nothing
+            AddHandler control.LicenseCodeEntered, Sub(sender, e) seen = control.InstallCode
+            For Each box In {"1ABCD", "2ABCD", "3ABCD", "4ABCD", "5ABCD", "6"}
+                control.Controls("txtEntry" & box(0)).Text = box
+            Next
+            Assert.That(seen, [Is].EqualTo("1ABCD-2ABCD-3ABCD-4ABCD-5ABCD-6"))
             control.License = AddInLicense()
             Assert.That(control.InstallCode, [Is].Null)
             control.ClearText()
@@ -109,15 +118,22 @@ Public Class LibraryTests
 
     <Test>
     Public Sub Job18_DictionariesSurviveBothSerializers()
-        Dim d As New Collections.Hashtable From {{"name", "alice"}, {"seats", "3"}}
+        Dim d As New Collections.Hashtable From {{"name", "alice"}, {"seats", "3"}, {"seat", New Seat With {.Number = 7}}, {"none", Nothing}}
         Dim fromXml = DictionarySerializer.Deserialize(DictionarySerializer.Serialize(d))
         Dim fromBinary = DictionarySerializer.BDeserialize(DictionarySerializer.BSerialize(d))
         For Each copy In {fromXml, fromBinary}
-            Assert.That(copy.Count, [Is].EqualTo(2))
+            Assert.That(copy.Count, [Is].EqualTo(4))
             Assert.That(copy("name"), [Is].EqualTo("alice"))
             Assert.That(copy("seats"), [Is].EqualTo("3"))
+            Assert.That(CType(copy("seat"), Seat).Number, [Is].EqualTo(7))
+            Assert.That(copy.Contains("none") AndAlso copy("none") Is Nothing)
         Next
     End Sub
+
+    ''' <summary>A value of a type that lives in the caller's assembly.</summary>
+    Public Class Seat
+        Public Number As Integer
+    End Class
 
     <Test>
     Public Sub Job19_TheListenerKeepsEntriesAndPullsThemByTime()

@@ -36,7 +36,6 @@ Public Class Plugin
     Public Shared sUsername As String                   ' Variable to hold the username of the person logging in.
     Public Shared sPassword As String
     Public Shared blnHavePassword As Boolean
-    Dim objReportViewer As frmCrystalViewer
     Public MyText As String                             ' Variable to store the Text of the Menu Item in.
     Dim selectedReportFile As String = String.Empty     ' Report file chosen in the report picker
     Dim blnDEBUG As Boolean = False
@@ -462,6 +461,8 @@ Public Class Plugin
     End Sub
 
     Public Sub RunRpt()
+        ' Each report thread keeps its own viewer, so a second report leaves the first one alone.
+        Dim objReportViewer As frmCrystalViewer = Nothing
         Try
             ' The picker starts the thread with an empty text and runs the file picked there; a
             ' report menu entry passes its caption, which colMenuItems maps to its report file.

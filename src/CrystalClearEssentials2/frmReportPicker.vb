@@ -14,7 +14,7 @@ Public Class frmReportPicker
     Public Property ReportToRun As String
 
     Private Sub frmReportPicker_KeyPress(ByVal sender As Object, ByVal e As System.Windows.Forms.KeyPressEventArgs) Handles Me.KeyPress
-        If Control.ModifierKeys = Keys.ControlKey Then
+        If Control.ModifierKeys = Keys.Control Then
             OpenMainButton.Visible = True
         End If
     End Sub
@@ -28,10 +28,10 @@ Public Class frmReportPicker
         ' are matched against entries in AvailableList.
         Call LoadReportFiles()
 
+        Dim oFile As System.IO.StreamReader = Nothing
         Try
             If File.Exists(dataFolder & "SelectedReportFields.txt") Then
 
-                Dim oFile As System.IO.StreamReader
                 oFile = New System.IO.StreamReader(dataFolder & "SelectedReportFields.txt")
                 Dim currentLine As String
 
@@ -64,6 +64,9 @@ Public Class frmReportPicker
             End If
 
         Catch ex As Exception
+
+            If oFile IsNot Nothing Then oFile.Close()
+            MessageBox.Show(ex.ToString())
 
         End Try
 
@@ -104,7 +107,7 @@ Public Class frmReportPicker
 
         Try
 
-            Dim startPath As String = ReadPathFromFile(GetCustomReportsFolder() & "Export Files\")
+            Dim startPath As String = ReadPathFromFile(GetCustomReportsFolder() & "Export Files")
 
             Dim files() As String
 
@@ -140,6 +143,7 @@ Public Class frmReportPicker
             Dim strReader As New StreamReader(sFile)
             ' Only the first line of the file is used. An empty file yields an empty path.
             Dim sPath As String = strReader.ReadLine
+            strReader.Close()
 
             If sPath IsNot Nothing Then
                 Return sPath
@@ -272,7 +276,8 @@ Public Class frmReportPicker
 
         Dim oFile As System.IO.StreamWriter
         ' This overwrites the file. It writes one name per line in the displayed order, which is
-        ' the order restored on load.
+        ' the order restored on load. A missing data folder is created first.
+        Directory.CreateDirectory(dataFolder)
         oFile = New System.IO.StreamWriter(dataFolder & "SelectedReportFields.txt")
 
         For Each lvItem As ListViewItem In SelectedList.Items

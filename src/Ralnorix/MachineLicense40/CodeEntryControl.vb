@@ -88,12 +88,11 @@ Namespace Ralnorix.MachineLicense40
                 Else
                     Dim newcode As String
 
-                    ' Any value set within 500 ms of the last accepted code is dropped unchanged.
-                    ' Because oldtick starts at construction time, this also applies to the first
-                    ' 500 ms of the control's life.
+                    ' A value that repeats the code held, set within 500 ms of the last accepted
+                    ' code, is dropped unchanged; any other value is taken at once.
                     Select Case Now.Subtract(oldtick).TotalMilliseconds
                         Case Is < 500
-                            Return
+                            If Value.Replace("-", "") = rawCode Then Return
                     End Select
 
                     Dim matchedcode As MatchCollection
@@ -345,7 +344,7 @@ Namespace Ralnorix.MachineLicense40
             Me.InstallCode = txt
             ' RegistrationPasted makes GetvalueEntered skip its unchanged check, so a paste always
             ' reports the state of the boxes. That state may be unchanged if the 500 ms window
-            ' dropped the pasted value.
+            ' dropped a repeat of the code held.
             RegistrationPasted = True
 
             GetvalueEntered()
@@ -476,12 +475,11 @@ Namespace Ralnorix.MachineLicense40
                         Next
                         SelPos += tb.SelectionStart
 
-                        ' With the caret at the very start of a box, the final character of the
-                        ' whole code is removed, not the character before the caret. In box 1
-                        ' nothing is removed.
+                        ' With the caret at the very start of a box, the last character of the
+                        ' box before it is removed. In box 1 nothing is removed.
                         If tb.SelectionStart = 0 AndAlso tb.SelectionLength = 0 Then
                             If currentTextBoxIndex > 0 Then
-                                rawCode = rawCode.Substring(0, Len(rawCode) - 1)
+                                rawCode = rawCode.Substring(0, SelPos - 1) & rawCode.Substring(SelPos)
                                 RefreshEntryBoxes()
                                 ' If code now incorrect then raise event for code entry incorrect
                                 If codeLength = 26 Then
@@ -547,19 +545,20 @@ Namespace Ralnorix.MachineLicense40
                 Return rawCode
             End If
 
+            ' rawCode takes the new code before the events, so InstallCode as read by the event
+            ' and its verification is the code now in the boxes.
+            Dim oldLength As Integer = rawCode.Length
+            rawCode = result
             If result.Length = 26 Then
                 If Not Me.License Is Nothing Then
                     RaiseEvent LicenseCodeEntered(Me, New CodeEntryEventArgs(True, Me.License.VerifyInstallationCode(Me.InstallCode)))
                 Else
                     RaiseEvent LicenseCodeEntered(Me, New CodeEntryEventArgs(False, True))
                 End If
-            ElseIf RegistrationPasted AndAlso result.Length <> 26 OrElse rawCode.Length = 26 Then
+            ElseIf RegistrationPasted AndAlso result.Length <> 26 OrElse oldLength = 26 Then
                 RaiseEvent LicenseCodeEntered(Me, New CodeEntryEventArgs(False, False))
             End If
 
-            ' rawCode is replaced only after the events above, so InstallCode as read by the event
-            ' still reflects the previous code.
-            rawCode = result
             RefreshEntryBoxes()
 
             InGetvalueEntered = False

@@ -71,7 +71,7 @@ Public Class DLSTraceListener
             ltl = TryCast(l, DLSTraceListener)
             If ltl IsNot Nothing Then
                 For Each entry As DiagnosticLogEntry In log
-                    ltl.Logentries.Enqueue(entry)
+                    ltl.Write(entry)
                 Next
             Else
                 For Each entry As DiagnosticLogEntry In log

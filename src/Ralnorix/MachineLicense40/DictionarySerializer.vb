@@ -140,7 +140,9 @@ Public Class DictionarySerializer
                 Serializer = New XmlSerializer(Type.GetType(ktypename, False, True))
                 k = Serializer.Deserialize(reader)
             End If
-            If vtypename = GetType(String).FullName Then
+            If vtypename = "" Then
+                v = Nothing
+            ElseIf vtypename = GetType(String).FullName Then
                 v = reader.ReadElementString("value")
             Else
                 Serializer = New XmlSerializer(Type.GetType(vtypename, False, True))
@@ -163,8 +165,10 @@ Public Class DictionarySerializer
         For Each key In DictionaryToSerialize.Keys
             value = DictionaryToSerialize.Item(key)
             writer.WriteStartElement("item")
-            writer.WriteElementString("keyType", key.GetType.FullName)
-            writer.WriteElementString("valueType", value.GetType.FullName)
+            ' Types other than String are named with their assembly, so that ReadXml finds them
+            ' wherever they live; a null value is written with an empty type and no value.
+            writer.WriteElementString("keyType", If(TypeOf key Is String, key.GetType.FullName, key.GetType.AssemblyQualifiedName))
+            writer.WriteElementString("valueType", If(value Is Nothing, "", If(TypeOf value Is String, value.GetType.FullName, value.GetType.AssemblyQualifiedName)))
             If TypeOf key Is String Then
                 writer.WriteElementString("key", key.ToString)
             Else
@@ -174,7 +178,7 @@ Public Class DictionarySerializer
 
             If TypeOf value Is String Then
                 writer.WriteElementString("value", value.ToString)
-            Else
+            ElseIf value IsNot Nothing Then
                 soy = New XmlSerializer(value.GetType)
                 soy.Serialize(writer, value)
             End If
