@@ -105,10 +105,10 @@ Namespace Ralnorix.MachineLicense40
 
                 ' Only check if enough time has passed since the last change
                 Dim Elapsed As TimeSpan = Now.Subtract(m_LastNow)
-                ' Calls within 500 ms of the last successful set are ignored. That includes the
-                ' first 500 ms after construction, since m_LastNow starts at creation time. A
-                ' failed match clears the code but does not reset the timer.
-                If Elapsed.TotalMilliseconds < 500 Then
+                ' A call within 500 ms of the last successful set that repeats the code held is
+                ' ignored; any other value is taken at once. A failed match clears the code but
+                ' does not reset the timer.
+                If Elapsed.TotalMilliseconds < 500 AndAlso Value.Replace("-", "") = m_CodeText Then
                     Exit Property
                 End If
 
@@ -411,7 +411,7 @@ Namespace Ralnorix.MachineLicense40
                             ' and let the event correct the cursor placement by moving to the end of the previous box.
 
                             If intStartBox > 0 Then
-                                m_CodeText = m_CodeText.Substring(0, Len(m_CodeText) - 1)
+                                m_CodeText = m_CodeText.Substring(0, idx - 1) & m_CodeText.Substring(idx)
                                 UpdateUI()
 
                                 If LenStart = 26 Then
@@ -491,7 +491,9 @@ Namespace Ralnorix.MachineLicense40
             ' m_DisableTextChange a differing box value is neither adopted nor reported, which
             ' lets the key handlers keep their own m_CodeText.
             If Me.m_PasteRequest OrElse (CodeTextNew <> m_CodeText AndAlso Not Me.m_DisableTextChange) Then
-                'Replace text.
+                'Replace text before the events, so that InstallCode as they read it is the new code.
+                Dim LenOld As Integer = m_CodeText.Length
+                m_CodeText = CodeTextNew
                 If CodeTextNew.Length = 26 Then
                     'There is a complete code in this control.
                     If m_License IsNot Nothing Then
@@ -499,12 +501,11 @@ Namespace Ralnorix.MachineLicense40
                     Else
                         RaiseEvent LicenseCodeEntered(Me, New CodeEntryEventArgs(False, True))
                     End If
-                ElseIf (Me.m_PasteRequest AndAlso (CodeTextNew.Length <> 26)) OrElse (m_CodeText.Length = 26) AndAlso (CodeTextNew.Length <> 26) Then
+                ElseIf (Me.m_PasteRequest AndAlso (CodeTextNew.Length <> 26)) OrElse (LenOld = 26) AndAlso (CodeTextNew.Length <> 26) Then
                     'Paste from clipboard resulting in invalid code or abort of code entry.
                     RaiseEvent LicenseCodeEntered(Me, New CodeEntryEventArgs(False, False))
                 End If
 
-                m_CodeText = CodeTextNew
                 UpdateUI()
 
             End If
