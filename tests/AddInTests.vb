@@ -122,7 +122,7 @@ Public Class AddInTests
                            If TypeOf f Is frmReportPicker Then
                                onPicker(CType(f, frmReportPicker))
                            ElseIf TypeOf f Is frmCrystalViewer Then
-                               shown = String.Join(" ", Dialogs.AllText(f)) & " " & CType(f, frmCrystalViewer).aps.Text
+                               shown = String.Join(" ", Dialogs.AllText(f)) & " " & CType(f, frmCrystalViewer).StatusLabel.Text
                                f.Close()
                            Else
                                errors.Add(String.Join(" ", Dialogs.AllText(f)))

@@ -10,7 +10,7 @@ Public Class CertificateInfo
     ''' Builds a text description of the certificate details
     ''' </summary>
     Public Shared Function GetCertificateInfo(ByVal IsHighSecurity As Boolean, ByVal vl As ValidationStatus, ByVal cl As ClientLicense) As String
-        ' Every branch above appends a first line, so each later line begins with NewLineBreak and
+        ' Every branch below appends a first line, so each later line begins with NewLineBreak and
         ' the text never ends with a break.
         Dim MachineLicenseDescription As New Text.StringBuilder
         ' Provide some license information.

@@ -23,8 +23,8 @@ Public Class Plugin
     Dim PreCCList As New ArrayList
     Dim blnStart As Boolean
     Dim intButtonArrayIndex As Integer
-    Dim reportFile As String                            ' Top level menu of the current menu line
-    Dim selectedReport As String                        ' Sub menu of the current menu line
+    Dim parentMenu As String                            ' Top level menu of the current menu line
+    Dim subMenu As String                               ' Sub menu of the current menu line
     Dim reportCaption As String                         ' Report caption of the current menu line
     Public colMenuItems As New Collection               ' Collection of menu items
     ''' <summary>
@@ -100,8 +100,7 @@ Public Class Plugin
         Try
             AddHandler ACTAPP.ActFramework.Database.BeforeDatabaseLock, AddressOf ACTAPP_BeforeDatabaseLock
             ' Path of the PAD file opened at this logon, kept in the Shared field.
-            Dim DatabasePath As String = Me.ACTAPP.PADFileToOpen.ToString
-            sDatabasePad = DatabasePath
+            sDatabasePad = Me.ACTAPP.PADFileToOpen.ToString
             sUsername = ACTFM.CurrentUser.UserLogOn.ToString
             ' The parent URN is "Silent", the text before the last dot, so that menu must already
             ' exist in mnuMain.
@@ -323,11 +322,11 @@ Public Class Plugin
         For Each CCItemPartString As String In PreCCList
             line = CCItemPartString
             ' Lines that are not menu lines come back as Nothing and are skipped.
-            Dim newLine As CcMenuItem = CreateCCMenuItem(line)
+            Dim menuItem As CcMenuItem = CreateCCMenuItem(line)
 
-            If newLine IsNot Nothing Then
+            If menuItem IsNot Nothing Then
                 Try
-                    CCList.Add(newLine)
+                    CCList.Add(menuItem)
                 Catch ex As Exception
                     If blnDEBUG Then
                         MessageBox.Show("Unable to add to the currentreportslist")
@@ -342,7 +341,7 @@ Public Class Plugin
     ''' <summary>
     ''' Parses one INI line. "~Name" starts a top menu, "~~Name" a group under the last top menu,
     ''' and "--" a report under the last group. "~~" must be tested before "~", because every "~~"
-    ''' line also starts with "~". The reportFile, selectedReport and reportCaption fields carry the
+    ''' line also starts with "~". The parentMenu, subMenu and reportCaption fields carry the
     ''' tree position from one line to the next.
     ''' </summary>
     Private Function CreateCCMenuItem(item As String) As CcMenuItem
@@ -370,7 +369,7 @@ Public Class Plugin
         ElseIf item.Trim.StartsWith("~~") Then
             myCCMenuItem.Kind = "Group"
             myCCMenuItem.Caption = item.Substring(2)
-            selectedReport = item.Substring(2)
+            subMenu = item.Substring(2)
             ' A new group clears the report caption so it does not carry into the group's own
             ' entry.
             reportCaption = String.Empty
@@ -379,9 +378,9 @@ Public Class Plugin
         ElseIf item.Trim.StartsWith("~") Then
             myCCMenuItem.Kind = "Item"
             myCCMenuItem.Caption = item.Substring(1)
-            reportFile = item.Substring(1)
+            parentMenu = item.Substring(1)
             ' A new top menu resets group and caption, and later lines attach to it.
-            selectedReport = String.Empty
+            subMenu = String.Empty
             reportCaption = String.Empty
 
         Else
@@ -395,8 +394,8 @@ Public Class Plugin
 
         ' Order numbers accepted lines in file order, continuing from the current counter value.
         myCCMenuItem.Order = intButtonArrayIndex
-        myCCMenuItem.ParentMenu = reportFile
-        myCCMenuItem.SubMenu = selectedReport
+        myCCMenuItem.ParentMenu = parentMenu
+        myCCMenuItem.SubMenu = subMenu
         ' For a report this repeats the caption set above; for Item and Group it is empty.
         myCCMenuItem.Group = reportCaption
         intButtonArrayIndex += 1
@@ -447,10 +446,9 @@ Public Class Plugin
     '
     ' -----------------------------------------------------------------
     Private Sub LaunchReportsPickerForm()
-        Dim objReportPicker As Object = New frmReportPicker
+        Dim objReportPicker As New frmReportPicker
         objReportPicker.ActiveApplication = ACTAPP
-        ' ShowDialog blocks until the picker closes, and only then is ReportToRun read. The picker
-        ' is declared As Object, so these members bind at run time.
+        ' ShowDialog blocks until the picker closes, and only then is ReportToRun read.
         objReportPicker.ShowDialog()
         selectedReportFile = objReportPicker.ReportToRun
         ' Only Nothing skips the launch.
@@ -511,14 +509,14 @@ Public Class Plugin
             objReportViewer.MyReportDocument = Nothing
 
 
-            objReportViewer.ape.Refresh()
-            objReportViewer.ape.Dispose()
-            objReportViewer.ape = Nothing
-            objReportViewer.apm.Dispose()
-            objReportViewer.aps.Dispose()
-            objReportViewer.apg = Nothing
-            objReportViewer.apm = Nothing
-            objReportViewer.aps = Nothing
+            objReportViewer.ReportViewer.Refresh()
+            objReportViewer.ReportViewer.Dispose()
+            objReportViewer.ReportViewer = Nothing
+            objReportViewer.StatusBar.Dispose()
+            objReportViewer.StatusLabel.Dispose()
+            objReportViewer.LogonInfo = Nothing
+            objReportViewer.StatusBar = Nothing
+            objReportViewer.StatusLabel = Nothing
             objReportViewer.Close()
             objReportViewer.Dispose()
             objReportViewer = Nothing
@@ -534,7 +532,7 @@ Public Class Plugin
         ' The dialog is modal; Licensed is read after it closes, and the result equals that value.
         objSubs.ShowDialog()
 
-        If objSubs.aoe.Licensed Then
+        If objSubs.License.Licensed Then
             Return True
         Else
             Return False

@@ -9,7 +9,7 @@ Namespace CrystalClearEssentials2
 Public Class Subscription
     Inherits System.Windows.Forms.Form
 
-    Public aoe As ClientLicense
+    Public License As ClientLicense
     Friend InfoLabel As New Label With {.Dock = DockStyle.Fill, .Name = "InfoLabel"}
     Friend SerialButton As New Button With {.Text = "Enter Serial Number...", .Dock = DockStyle.Bottom, .Name = "SerialButton"}
     Friend CloseButton As New Button With {.Text = "Close", .Dock = DockStyle.Bottom, .Name = "CloseButton", .DialogResult = DialogResult.Cancel}
@@ -23,16 +23,16 @@ Public Class Subscription
         CancelButton = CloseButton
         AddHandler SerialButton.Click, AddressOf SerialButton_Click
         Using reader As New Extensions.DeserializingResourceReader(GetType(Subscription).Assembly.GetManifestResourceStream("CrystalClearEssentials2.LicenseSettings.resources"))
-            aoe = New ClientLicense(reader)
+            License = New ClientLicense(reader)
         End Using
-        InfoLabel.Text = CertificateInfo.GetCertificateInfo(False, aoe.VerifyLicense(False), aoe)
+        InfoLabel.Text = CertificateInfo.GetCertificateInfo(False, License.VerifyLicense(False), License)
     End Sub
 
     Private Sub SerialButton_Click(ByVal sender As Object, ByVal e As EventArgs)
         Using dialog As New frmSerialNumber
             If dialog.ShowDialog(Me) <> DialogResult.OK Then Return
-            Dim result As InstallErrorResults = aoe.InstallLicense(dialog.SerialTextBox.Text, InstallationModes.SyncActivationRequired)
-            InfoLabel.Text = aoe.GetResultDescription(result) & cAspectBase.NewLineBreak & CertificateInfo.GetCertificateInfo(False, aoe.VerifyLicense(False), aoe)
+            Dim result As InstallErrorResults = License.InstallLicense(dialog.SerialTextBox.Text, InstallationModes.SyncActivationRequired)
+            InfoLabel.Text = License.GetResultDescription(result) & cAspectBase.NewLineBreak & CertificateInfo.GetCertificateInfo(False, License.VerifyLicense(False), License)
         End Using
     End Sub
 

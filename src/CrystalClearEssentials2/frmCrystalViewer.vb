@@ -16,27 +16,27 @@ Public Class frmCrystalViewer
     Public MYACTAPP As ActApplication
     Public MyReportDocument As New ReportDocument
     ' The viewer control that shows the report.
-    Public ape As New CrystalReportViewer With {.Dock = DockStyle.Fill}
+    Public ReportViewer As New CrystalReportViewer With {.Dock = DockStyle.Fill}
     ' The database logon values of the report.
-    Public apg As ConnectionInfo
+    Public LogonInfo As ConnectionInfo
     ' The status bar and its label, naming the database and user the report is logged on with.
-    Public apm As New StatusStrip
-    Public aps As New ToolStripStatusLabel
+    Public StatusBar As New StatusStrip
+    Public StatusLabel As New ToolStripStatusLabel
 
     Public Sub New()
         Text = "Crystal Clear Report Viewer"
         ClientSize = New Size(640, 480)
-        apm.Items.Add(aps)
-        Controls.Add(ape)
-        Controls.Add(apm)
+        StatusBar.Items.Add(StatusLabel)
+        Controls.Add(ReportViewer)
+        Controls.Add(StatusBar)
     End Sub
 
     Private Sub frmCrystalViewer_Load(ByVal sender As Object, ByVal e As EventArgs) Handles MyBase.Load
         MyReportDocument.Load(Plugin.strReportName)
-        apg = New ConnectionInfo With {.ServerName = Plugin.sDatabasePad, .UserID = Plugin.sUsername, .Password = Plugin.sPassword}
-        MyReportDocument.SetDatabaseLogon(apg)
-        ape.ReportSource = MyReportDocument
-        aps.Text = apg.ServerName & " - " & apg.UserID
+        LogonInfo = New ConnectionInfo With {.ServerName = Plugin.sDatabasePad, .UserID = Plugin.sUsername, .Password = Plugin.sPassword}
+        MyReportDocument.SetDatabaseLogon(LogonInfo)
+        ReportViewer.ReportSource = MyReportDocument
+        StatusLabel.Text = LogonInfo.ServerName & " - " & LogonInfo.UserID
     End Sub
 
 End Class

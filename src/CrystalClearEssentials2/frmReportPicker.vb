@@ -153,8 +153,6 @@ Public Class frmReportPicker
 
         Else
             'if no, default to the database path
-            Dim sRoot As String = Application.StartupPath
-
             Return GetDatabasePath() & "\ChiroTouchData\"
         End If
 
