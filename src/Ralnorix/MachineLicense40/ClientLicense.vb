@@ -2193,27 +2193,25 @@ Namespace Ralnorix.MachineLicense40
         End Function
 
         Friend Shared Function DecryptServerData(ByVal encryptKey As String, ByVal iv As Byte(), ByVal data As String) As String
-            Dim bd(15) As Byte
+            Dim keyBytes(15) As Byte
 
-            Dim unc As New System.Text.UnicodeEncoding
-            Dim bb() As Byte
+            Dim keyHash() As Byte
 
-            Dim ac As Byte()
+            Dim decrypted As Byte()
             Try
 
-                bb = HashSha1(encryptKey)
+                keyHash = HashSha1(encryptKey)
 
-                Array.Copy(bb, 2, bd, 0, 16)
+                Array.Copy(keyHash, 2, keyBytes, 0, 16)
 
-                Dim unc2 As New System.Text.UnicodeEncoding
-                Dim unc3() As Byte = Convert.FromBase64String(data)
+                Dim unicode As New System.Text.UnicodeEncoding
+                Dim unicodeBytes() As Byte = Convert.FromBase64String(data)
 
-                Dim unc4 As String = New String(unc2.GetChars(unc3))
-                Dim acd2 As Byte() = Convert.FromBase64String(unc4)
-                ac = DecryptData(acd2, bd, iv)
-                If ac Is Nothing Then Return Nothing
-                unc4 = GetAsciiText(ac)
-                Return unc4
+                Dim base64Text As String = New String(unicode.GetChars(unicodeBytes))
+                Dim encrypted As Byte() = Convert.FromBase64String(base64Text)
+                decrypted = DecryptData(encrypted, keyBytes, iv)
+                If decrypted Is Nothing Then Return Nothing
+                Return GetAsciiText(decrypted)
 
             Catch ex As Exception
 
@@ -2239,27 +2237,24 @@ Namespace Ralnorix.MachineLicense40
 
         Friend Shared Function EncryptServerDataBytes(ByVal encryptKey As String, ByVal iv As Byte(), ByVal data As String) As Byte()
 
-            Dim bd(15) As Byte
-            Dim unc As New System.Text.UnicodeEncoding
-            Dim bb() As Byte
+            Dim keyBytes(15) As Byte
+            Dim keyHash() As Byte
 
-            Dim ac As Byte()
+            Dim encrypted As Byte()
             Try
 
-                bb = HashSha1(encryptKey)
+                keyHash = HashSha1(encryptKey)
 
-                Array.Copy(bb, 2, bd, 0, 16)
-                Dim ax() As Byte = GetAsciiBytes(data)
+                Array.Copy(keyHash, 2, keyBytes, 0, 16)
+                Dim plainBytes() As Byte = GetAsciiBytes(data)
 
-                ac = EncryptData(ax, bd, iv)
-                If ac Is Nothing Then Return Nothing
+                encrypted = EncryptData(plainBytes, keyBytes, iv)
+                If encrypted Is Nothing Then Return Nothing
 
-                Dim unc3 As String = Convert.ToBase64String(ac)
+                Dim base64Text As String = Convert.ToBase64String(encrypted)
 
-                Dim unc2 As New System.Text.UnicodeEncoding
-                Dim ay() As Byte = unc2.GetBytes(unc3)
-
-                Return ay
+                Dim unicode As New System.Text.UnicodeEncoding
+                Return unicode.GetBytes(base64Text)
 
             Catch ex As Exception
 

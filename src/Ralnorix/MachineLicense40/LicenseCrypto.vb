@@ -381,8 +381,7 @@ Public Structure MaskedUInt32
     End Property
 
     Shared Sub New()
-        Dim temp As Long = &H7FFFFFFF
-        imask = temp
+        imask = &H7FFFFFFF
         imask <<= 1
         imask = imask Or 1
         umax = Convert.ToUInt64(imask)
@@ -431,22 +430,19 @@ Public Structure MaskedUInt32
     End Operator
 
     Public Shared Widening Operator CType(a As UInteger) As MaskedUInt32
-        Dim b As New MaskedUInt32(a)
-        Return b
+        Return New MaskedUInt32(a)
     End Operator
 
     Public Shared Operator +(a As MaskedUInt32, b As MaskedUInt32) As MaskedUInt32
         Dim d As ULong = a.ui
         d += b.ui
-        Dim c As New MaskedUInt32(d)
-        Return c
+        Return New MaskedUInt32(d)
     End Operator
 
     Public Shared Operator -(a As MaskedUInt32, b As MaskedUInt32) As MaskedUInt32
         Dim d As Long = a.ui
         d -= b.ui
-        Dim c As New MaskedUInt32(d)
-        Return c
+        Return New MaskedUInt32(d)
     End Operator
 
 
