@@ -21,8 +21,8 @@ Namespace Ralnorix.MachineLicense40
         Private m_EnablePaste As Boolean = True
         Private m_DisableTextChange As Boolean
         Private m_PasteRequest As Boolean
-        Private m_DisableTextChange1 As Boolean
-        Private Const cActExpression As String = "(\w{5})-(\w{5})-(\w{5})-(\w{5})-(\w{5})-(\w)"
+        Private m_DisableCodeTextUpdate As Boolean
+        Private Const InstallCodePattern As String = "(\w{5})-(\w{5})-(\w{5})-(\w{5})-(\w{5})-(\w)"
         Private m_LastNow As Date = Now
 
         Public Event LicenseCodeEntered(Sender As Object, e As CodeEntryEventArgs)
@@ -115,7 +115,7 @@ Namespace Ralnorix.MachineLicense40
                 ' Only the first match is used, so text around the code is tolerated and anything
                 ' after the single sixth-group character is dropped. \w also matches underscore
                 ' and non-ASCII letters, which typing would reject.
-                Dim AllCodes As MatchCollection = Regex.Matches(Value, cActExpression)
+                Dim AllCodes As MatchCollection = Regex.Matches(Value, InstallCodePattern)
                 If AllCodes.Count > 0 Then
                     Dim theGroup As GroupCollection = AllCodes(0).Groups
 
@@ -467,7 +467,7 @@ Namespace Ralnorix.MachineLicense40
         ''' <summary>
         ''' Rebuilds m_CodeText from the six boxes and raises LicenseCodeEntered when their contents
         ''' change. It runs from TextChanged, so UpdateUI's own writes into the boxes would re-enter
-        ''' it; InUpdate and m_DisableTextChange1 cut that loop off.
+        ''' it; InUpdate and m_DisableCodeTextUpdate cut that loop off.
         ''' </summary>
         Private Function UpdateCodeText() As String
             Static InUpdate As Boolean
@@ -476,7 +476,7 @@ Namespace Ralnorix.MachineLicense40
                 Return m_CodeText 'We do not want to respond to updates
             End If
 
-            If m_DisableTextChange1 Then
+            If m_DisableCodeTextUpdate Then
                 Return m_CodeText
             End If
 
@@ -523,7 +523,7 @@ Namespace Ralnorix.MachineLicense40
 
             'Enforce length checking on the code with the assumption that text values
             'are fundamentally valid 
-            Me.m_DisableTextChange1 = True
+            Me.m_DisableCodeTextUpdate = True
 
             Try
                 CodeLength = m_CodeText.Length
@@ -568,7 +568,7 @@ Namespace Ralnorix.MachineLicense40
 
             Catch e As Exception
             Finally
-                Me.m_DisableTextChange1 = False
+                Me.m_DisableCodeTextUpdate = False
             End Try
         End Sub
 

@@ -197,7 +197,7 @@ Partial Friend Class RsaLicenseCrypto
       Dim passwordName As System.Xml.Linq.XName = ns.GetName(StringTable.ajz(15770))
       Dim propertiesName As System.Xml.Linq.XName = ns.GetName(StringTable.ajz(15749))
 
-      Dim z As String = Nothing
+      Dim strDocument As String = Nothing
       Dim strProperties As String = Nothing
 
       'encode the items to protect and the properties.
@@ -205,7 +205,7 @@ Partial Friend Class RsaLicenseCrypto
          secret = Nothing
 
          If xdoc IsNot Nothing Then
-            z = Convert.ToBase64String(LicenseCrypto.EncryptXml(xdoc, secret))
+            strDocument = Convert.ToBase64String(LicenseCrypto.EncryptXml(xdoc, secret))
          End If
 
          If secret Is Nothing Then
@@ -241,7 +241,7 @@ Partial Friend Class RsaLicenseCrypto
 
       newList.Add( _
     New System.Xml.Linq.XElement(rootName, New System.Xml.Linq.XAttribute(attributeName, StringTable.ajz(15854)), New System.Xml.Linq.XElement( _
-    documentName, z), New System.Xml.Linq.XElement( _
+    documentName, strDocument), New System.Xml.Linq.XElement( _
     activationName, strActivation), New System.Xml.Linq.XElement( _
     passwordName, Convert.ToBase64String(encryptedSecret)), New System.Xml.Linq.XElement( _
     propertiesName, strProperties)))
