@@ -5,7 +5,7 @@ Imports CrystalClearEssentials2
 Imports Microsoft.Win32
 
 ''' <summary>
-''' Jobs 1-4: the add-in loaded by the host stand-in as the host does, logged on, its menus, picker
+''' The add-in loaded by the host stand-in as the host does, logged on, its menus, picker
 ''' and viewer. The registry values and folders the add-in reads are laid out for each test.
 ''' </summary>
 <TestFixture, Apartment(Threading.ApartmentState.STA)>
@@ -66,7 +66,7 @@ Public Class AddInTests
     Private Const About As String = "Silent.AboutCrystalClearReportsEssentialsMenu"
 
     <Test>
-    Public Sub Job1_LogonRecordsTheSessionAndAddsOneAboutItem()
+    Public Sub LogonRecordsTheSessionAndAddsOneAboutItem()
         CrystalClearEssentials2.Plugin.blnHavePassword = True
         app.Logon("/data/demo.pad", "alice")
         Assert.That(CrystalClearEssentials2.Plugin.sDatabasePad, [Is].EqualTo("/data/demo.pad"))
@@ -80,7 +80,7 @@ Public Class AddInTests
     End Sub
 
     <Test>
-    Public Sub Job2_IniMenusStandUnderSilentAtLogonAndGoAtLogoff()
+    Public Sub IniMenusStandUnderSilentAtLogonAndGoAtLogoff()
         app.Logon("/data/demo.pad", "alice")
         Assert.That(Captions("Silent"), [Is].EqualTo({"About Crystal Clear Essentials Plugin...", "Reports"}))
         Assert.That(Captions("Silent.Reports"), [Is].EqualTo({"Sales"}))
@@ -91,14 +91,14 @@ Public Class AddInTests
     End Sub
 
     <Test>
-    Public Sub Job2_ReportEntryOpensItsOwnFile()
+    Public Sub ReportEntryOpensItsOwnFile()
         app.Logon("/data/demo.pad", "alice")
         Dim shown As String = ViewerText(Sub() Find("Silent.Reports.Sales.Stock List").MenuItem.PerformClick())
         Assert.That(shown, [Does].Contain("Stock.rpt (17 bytes)"))
     End Sub
 
     <Test>
-    Public Sub Job2_RepeatedReportCaptionStopsTheMenusWithAnError()
+    Public Sub RepeatedReportCaptionStopsTheMenusWithAnError()
         WriteIni("~Reports", "~~Sales", "-- Monthly|a.rpt", "-- Monthly|b.rpt")
         Dim shown = Dialogs.Messages(Sub() app.Logon("/data/demo.pad", "alice"))
         Assert.That(shown.First(), [Does].Contain("ArgumentException"))
@@ -158,7 +158,7 @@ Public Class AddInTests
     End Sub
 
     <Test>
-    Public Sub Job3_PickerListsMovesSavesAndRestores()
+    Public Sub PickerListsMovesSavesAndRestores()
         Dim firstSeen As String() = Nothing
         WithPicker(Sub(p)
                        Dim available = CType(p.Controls("AvailableList"), ListView)
@@ -184,7 +184,7 @@ Public Class AddInTests
     End Sub
 
     <Test>
-    Public Sub Job3_PickerListsTheFolderNamedInExportFiles()
+    Public Sub PickerListsTheFolderNamedInExportFiles()
         Dim other = Path.Combine(root, "other")
         Directory.CreateDirectory(other)
         File.WriteAllText(Path.Combine(other, "Other.rpt"), "other")
@@ -204,7 +204,7 @@ Public Class AddInTests
     End Sub
 
     <Test>
-    Public Sub Job3_OkWithNoSelectionAsksForAReport()
+    Public Sub OkWithNoSelectionAsksForAReport()
         Dim others = WithPicker(Sub(p)
                                     Click(p, "OkButton")
                                     p.Close()
@@ -213,7 +213,7 @@ Public Class AddInTests
     End Sub
 
     <Test>
-    Public Sub Job3_DevModeOpensForm1()
+    Public Sub DevModeOpensForm1()
         Dim others = WithPicker(Sub(p)
                                     Click(p, "OpenMainButton")
                                     p.Close()
@@ -222,7 +222,7 @@ Public Class AddInTests
     End Sub
 
     <Test>
-    Public Sub Job4_PickedReportOpensInTheViewerAndClosesCleanly()
+    Public Sub PickedReportOpensInTheViewerAndClosesCleanly()
         app.Logon("/data/demo.pad", "alice")
         Dim shown As String = ViewerText(Sub() Find(About).MenuItem.PerformClick(),
                                          Sub(p)

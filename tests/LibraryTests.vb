@@ -3,7 +3,7 @@ Imports System.IO
 Imports Ralnorix.MachineLicense40
 
 ''' <summary>
-''' Jobs 6-21 of the licensing library, called as its callers call it. The add-in's own licence
+''' The licensing library, called as its callers call it. The add-in's own licence
 ''' settings make the ClientLicense; the licence server is the stand-in on 127.0.0.1:8731.
 ''' </summary>
 Public Class LibraryTests
@@ -14,7 +14,7 @@ Public Class LibraryTests
     End Function
 
     <Test>
-    Public Sub Job6_SettingsFromTheResourceAndBadValues()
+    Public Sub SettingsFromTheResourceAndBadValues()
         Dim cl = AddInLicense()
         Assert.That(cl.ApplicationName, [Is].EqualTo("CrystalClearEssentials2"))
         Assert.That(cl.LicenseServers, [Is].EqualTo({"http://127.0.0.1:8731/Activator.asmx"}))
@@ -53,14 +53,14 @@ Public Class LibraryTests
     <TestCase("abcde-fghjk-lmnpq-rstuv-wxyz2-3")>
     <TestCase("ABCDE-FGHJK-LMNPQ-RSTUV-WXYZ2-A")>
     <TestCase("ABCDE-FGHJK-LMNPQ-RSTUV-WXYZ2-3")>
-    Public Sub Job7_CodesThatAreNotValidAreRefused(ByVal code As String)
+    Public Sub CodesThatAreNotValidAreRefused(ByVal code As String)
         Dim cl = AddInLicense()
         Assert.That(cl.VerifyInstallationCode(code), [Is].False)
         Assert.That(cl.InstallLicense(code, InstallationModes.SyncActivationRequired), [Is].EqualTo(InstallErrorResults.InvalidCode))
     End Sub
 
     <Test>
-    Public Sub Job9_TheServerRefusesActivationAndFaultsTheRest()
+    Public Sub TheServerRefusesActivationAndFaultsTheRest()
         Dim caller As New ActivationCaller With {.Url = "http://127.0.0.1:8731/Activator.asmx"}
         Dim result As SigningResults = SigningResults.Success
         Assert.That(caller.Activate("CrystalClearEssentials2", {1, 2}, {3}, result), [Is].Null)
@@ -73,7 +73,7 @@ Public Class LibraryTests
     End Sub
 
     <Test>
-    Public Sub Job12_RuntimeKeysNeedAVerifiedLicence()
+    Public Sub RuntimeKeysNeedAVerifiedLicence()
         Dim cl = AddInLicense()
         Assert.That(cl.VerifyLicense(False), [Is].EqualTo(ValidationStatus.InvalidCertificate))
         Assert.That(cl.RuntimeKey, [Is].Null.Or.Empty)
@@ -82,7 +82,7 @@ Public Class LibraryTests
     End Sub
 
     <Test>
-    Public Sub Job13_ResultTextsAndExceptionMessages()
+    Public Sub ResultTextsAndExceptionMessages()
         Dim cl = AddInLicense()
         Assert.That(cl.GetResultDescription(InstallErrorResults.InvalidCode), [Is].EqualTo("The installation code is not valid."))
         Assert.That(cl.GetResultDescription(ValidationStatus.DemoExpired), [Is].EqualTo("The demo has expired."))
@@ -92,7 +92,7 @@ Public Class LibraryTests
     End Sub
 
     <Test, Apartment(Threading.ApartmentState.STA)>
-    Public Sub Job14_CodeEntryControlTakesACodeAndReportsIt()
+    Public Sub CodeEntryControlTakesACodeAndReportsIt()
         Using form As New Form, control As New CodeEntryControl
             form.Controls.Add(control)
             form.Show()
@@ -117,7 +117,7 @@ Public Class LibraryTests
     End Sub
 
     <Test>
-    Public Sub Job18_DictionariesSurviveBothSerializers()
+    Public Sub DictionariesSurviveBothSerializers()
         Dim d As New Collections.Hashtable From {{"name", "alice"}, {"seats", "3"}, {"seat", New Seat With {.Number = 7}}, {"none", Nothing}}
         Dim fromXml = DictionarySerializer.Deserialize(DictionarySerializer.Serialize(d))
         Dim fromBinary = DictionarySerializer.BDeserialize(DictionarySerializer.BSerialize(d))
@@ -136,7 +136,7 @@ Public Class LibraryTests
     End Class
 
     <Test>
-    Public Sub Job19_TheListenerKeepsEntriesAndPullsThemByTime()
+    Public Sub TheListenerKeepsEntriesAndPullsThemByTime()
         Dim listener As New DLSTraceListener("test")
         Dim source As New TraceSource("job19", SourceLevels.All)
         source.Listeners.Add(listener)
@@ -154,7 +154,7 @@ Public Class LibraryTests
     <TestCase("", "E3B0C44298FC1C149AFBF4C8996FB92427AE41E4649B934CA495991B7852B855")>
     <TestCase("abc", "BA7816BF8F01CFEA414140DE5DAE2223B00361A396177A9CB410FF61F20015AD")>
     <TestCase("abcdbcdecdefdefgefghfghighijhijkijkljklmklmnlmnomnopnopq", "248D6A61D20638B8E5C026930C3E6039A33CE45964FF2167F6ECEDD419DB06C1")>
-    Public Sub Job20_Sha256MatchesKnownDigests(ByVal text As String, ByVal digest As String)
+    Public Sub Sha256MatchesKnownDigests(ByVal text As String, ByVal digest As String)
         Dim hash = New si256managed().ComputeHash(System.Text.Encoding.ASCII.GetBytes(text))
         Assert.That(BitConverter.ToString(hash).Replace("-", ""), [Is].EqualTo(digest))
     End Sub
@@ -172,7 +172,7 @@ Public Class LibraryTests
     End Class
 
     <Test>
-    Public Sub Job21_DlsProviderLicensesAComponentByItsKey()
+    Public Sub DlsProviderLicensesAComponentByItsKey()
         KeyedComponent.Key = "component-key"
         Dim license = LicenseManager.Validate(GetType(KeyedComponent), New KeyedComponent)
         Assert.That(license.LicenseKey, [Is].EqualTo("component-key"))

@@ -2,7 +2,7 @@ Imports CrystalClearEssentials2
 Imports Ralnorix.MachineLicense40
 
 ''' <summary>
-''' Job 5: the subscription dialog through Plugin.CheckSubscriptionStatus, and the certificate text
+''' The subscription dialog through Plugin.CheckSubscriptionStatus, and the certificate text
 ''' it shows.
 ''' </summary>
 <TestFixture, Apartment(Threading.ApartmentState.STA)>
@@ -39,7 +39,7 @@ Public Class SubscriptionTests
     End Function
 
     <Test>
-    Public Sub Job5_DialogVerifiesAndRefusesTypedAndEmptyCodes()
+    Public Sub DialogVerifiesAndRefusesTypedAndEmptyCodes()
         Dim licensed As Boolean
         Dim texts = Run(licensed, "ABCDE-FGHJK-LMNPQ-RSTUV-WXYZ2-3", "")
         Assert.That(licensed, [Is].False)

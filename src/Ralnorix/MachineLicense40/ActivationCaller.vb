@@ -1,6 +1,5 @@
 Imports System.Web.Services
 Imports System.Web.Services.Protocols
-Imports Ralnorix.MachineLicense40.Entry_Points
 
 Namespace Ralnorix.MachineLicense40
 
