@@ -2184,25 +2184,15 @@ Namespace Ralnorix.MachineLicense40
             Return LicenseCrypto.DecryptBytes(data, key, iv)
         End Function
 
-        Shared Private Function HashSha1(ByVal text As String) As Byte()
-            Return LicenseCrypto.ComputeSha1(text)
-        End Function
-
         Shared Private Function HashSha256(ByVal text As String) As Byte()
             Return LicenseCrypto.ComputeSha256(text, False)
         End Function
 
         Friend Shared Function DecryptServerData(ByVal encryptKey As String, ByVal iv As Byte(), ByVal data As String) As String
-            Dim keyBytes(15) As Byte
-
-            Dim keyHash() As Byte
-
             Dim decrypted As Byte()
             Try
 
-                keyHash = HashSha1(encryptKey)
-
-                Array.Copy(keyHash, 2, keyBytes, 0, 16)
+                Dim keyBytes As Byte() = LicenseCrypto.HashKeyBytes(encryptKey)
 
                 Dim unicode As New System.Text.UnicodeEncoding
                 Dim unicodeBytes() As Byte = Convert.FromBase64String(data)
@@ -2237,15 +2227,10 @@ Namespace Ralnorix.MachineLicense40
 
         Friend Shared Function EncryptServerDataBytes(ByVal encryptKey As String, ByVal iv As Byte(), ByVal data As String) As Byte()
 
-            Dim keyBytes(15) As Byte
-            Dim keyHash() As Byte
-
             Dim encrypted As Byte()
             Try
 
-                keyHash = HashSha1(encryptKey)
-
-                Array.Copy(keyHash, 2, keyBytes, 0, 16)
+                Dim keyBytes As Byte() = LicenseCrypto.HashKeyBytes(encryptKey)
                 Dim plainBytes() As Byte = GetAsciiBytes(data)
 
                 encrypted = EncryptData(plainBytes, keyBytes, iv)
